@@ -32,7 +32,7 @@ namespace Starter
             InitializeComponent();
 
             basePath = Application.StartupPath;
-            rarSoftPath = Path.GetPathRoot(Environment.SystemDirectory) + "Program Files\\WinRAR\\unrar.exe";
+            rarSoftPath = Environment.GetEnvironmentVariable("SystemDrive") + "\\Program Files\\WinRAR\\unrar.exe";
             appSettingPath = AppDomain.CurrentDomain.BaseDirectory + "AppSetting.json";
             licencePath = AppDomain.CurrentDomain.BaseDirectory + "licence.txt";
         } 
@@ -237,7 +237,7 @@ namespace Starter
             foreach (var directory in directories)
             {
                 string thirdPartName = string.Empty;
-                var folders = directory.Split('\\').ToList();
+                var folders = directory.Split(Path.DirectorySeparatorChar).ToList();
                 if (folders.Any() && folders.Count > 1)
                 {
                     thirdPartName = folders[folders.Count - 1];
@@ -266,7 +266,7 @@ namespace Starter
             foreach (var directory in directories)
             {
                 string thirdPartName = string.Empty;
-                var folders = directory.Split('\\').ToList();
+                var folders = directory.Split(Path.DirectorySeparatorChar).ToList();
                 if (folders.Any() && folders.Count > 1)
                 {
                     thirdPartName = folders[folders.Count - 1];
@@ -382,10 +382,7 @@ where
             {
                 var prs = new Process();
                 prs.StartInfo.FileName = basePath + "\\" + (version == 10 ? "2008\\Is2008.exe" : "2014\\Is2014.exe");
-                prs.StartInfo.ArgumentList.Add(app.Cnn);
-                prs.StartInfo.ArgumentList.Add(updatePath);
-                prs.StartInfo.ArgumentList.Add(tarikhNew.ToString());
-                prs.StartInfo.ArgumentList.Add("1336");
+                prs.StartInfo.Arguments = string.Join(" ", new[] { app.Cnn, updatePath, tarikhNew.ToString(), "1336" }.Select(a => "\"" + a + "\""));
 
                 prs.Start();
                 prs.WaitForExit();

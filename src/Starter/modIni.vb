@@ -51,7 +51,7 @@ Public Module modIni
         Dim s As String
 
         s = value
-        WriteRead_Value(fWrite, s_section, s_key, s, v_default, file)
+        WriteRead_Value(fWrite, s_section, s_key, s, CStr(v_default), file)
         ' Val takes only the leading number, so text with no number reads as 0.
         value = Val(s)
     End Sub
@@ -60,7 +60,7 @@ Public Module modIni
         Dim s As String
 
         s = value
-        WriteRead_Value(fWrite, s_section, s_key, s, v_default, file)
+        WriteRead_Value(fWrite, s_section, s_key, s, CStr(v_default), file)
         value = Val(s)
     End Sub
 
