@@ -104,13 +104,13 @@ namespace Starter
                     + tarikhAkharinUpdate.Substring(4, 2) + "-" + tarikhAkharinUpdate.Substring(6);
             }
             #endregion
-            // Directory.GetFiles returns full paths, never null; their order follows the file
-            // system.
-            List<string> queries = Directory.GetFiles(QueryPath).ToList();
+            // Directory.GetFiles returns full paths, never null; they are sorted by name, as
+            // Windows' file system lists them, so the dated scripts run in date order.
+            List<string> queries = Directory.GetFiles(QueryPath).OrderBy(q => q, StringComparer.OrdinalIgnoreCase).ToList();
             if (queries != null && queries.Any())
             {
                 #region default proc , func
-                string DefaultProcFunction = QueryPath + @"\DefaultProcFunction.json";
+                string DefaultProcFunction = QueryPath + Path.DirectorySeparatorChar + "DefaultProcFunction.json";
                 // The JSON list is configuration and must not be run as a script.
                 if (queries.Contains(DefaultProcFunction))
                     queries.Remove(DefaultProcFunction);
@@ -141,7 +141,7 @@ namespace Starter
                 // The Domains script runs first. Its date prefix sorts below any stored date, so
                 // it is logged as old unless no date is stored. If it was already in the folder
                 // list, it appears twice.
-                DefaultProcFunction = QueryPath + @"\1500-01-01_Domains.txt";
+                DefaultProcFunction = QueryPath + Path.DirectorySeparatorChar + "1500-01-01_Domains.txt";
                 if (File.Exists(DefaultProcFunction))
                     queries.Insert(0, DefaultProcFunction);
                 #endregion
