@@ -76,7 +76,9 @@ namespace Lansarix.Algorithms
             {
                 var model = modelCollection[i];
                 // Walks source positions and compares identities at the same index. On a match the
-                // view item is updated in place, otherwise a new view item is inserted before it.
+                // view item is updated in place. Otherwise a later view item with that identity (the
+                // sort leaves items unsorted around the stale ones it meets) is moved here and
+                // updated, and only when there is none is a new view item inserted before it.
                 // Past the end of the view list, items are appended.
                 if (i < viewModelCollection.Count)
                 {
@@ -89,7 +91,20 @@ namespace Lansarix.Algorithms
                         viewModelCollection[i] = viewModel;
                     }
                     else
-                        viewModelCollection.Insert(i, modelToViewModelCoverter(model));
+                    {
+                        var j = i + 1;
+                        while (j < viewModelCollection.Count && modelId.CompareTo(viewModelIdentity(viewModelCollection[j])) != 0)
+                            j++;
+                        if (j < viewModelCollection.Count)
+                        {
+                            viewModel = viewModelCollection[j];
+                            viewModelCollection.RemoveAt(j);
+                            viewModelUpdater(viewModel, model);
+                            viewModelCollection.Insert(i, viewModel);
+                        }
+                        else
+                            viewModelCollection.Insert(i, modelToViewModelCoverter(model));
+                    }
                 }
                 else
                     viewModelCollection.Add(modelToViewModelCoverter(model));
