@@ -95,7 +95,7 @@ def translate(sql):
                   'integer primary key autoincrement', sql)
 
 
-def column(name, values):
+def column(values):
     """COLMETADATA entry and a value encoder for one result column."""
     kinds = {type(v) for v in values if v is not None}
     if kinds and kinds <= {int}:
@@ -122,7 +122,7 @@ def column(name, values):
 
 
 def result_set(description, rows):
-    cols = [column(d[0], [r[i] for r in rows]) for i, d in enumerate(description)]
+    cols = [column([r[i] for r in rows]) for i in range(len(description))]
     out = b'\x81' + struct.pack('<H', len(cols))
     for d, (typeinfo, _) in zip(description, cols):
         out += struct.pack('<IH', 0, 1) + typeinfo + b_varchar(d[0])

@@ -139,7 +139,7 @@ namespace Starter.Tests
 
             Assert.Equal("14020301", server.Run("Books", "select Value from Configuration where Dom_ID = 1336"));
             Assert.Equal("second", server.Run("Books", "select Name from Log"));
-            Assert.Equal(1L * 1, Convert.ToInt64(server.Run("Books", "select count(*) from Domain")));
+            Assert.Equal(1, (int)server.Run("Books", "select count(*) from Domain"));
             Assert.Equal(0, (int)server.Run("Books", "select count(*) from sysobjects where name = 'Old'"));
             Assert.Equal("P", server.Run("Books", "select xtype from sysobjects where name = 'NewProc'"));
             Assert.Equal("FN", server.Run("Books", "select xtype from sysobjects where name = 'NewFunc'"));
