@@ -381,7 +381,7 @@ where
             try
             {
                 var prs = new Process();
-                prs.StartInfo.FileName = basePath + "\\" + (version == 10 ? "2008\\Is2008.exe" : "2014\\Is2014.exe");
+                prs.StartInfo.FileName = Path.Combine(basePath, version == 10 ? "2008" : "2014", version == 10 ? "Is2008.exe" : "Is2014.exe");
                 prs.StartInfo.Arguments = string.Join(" ", new[] { app.Cnn, updatePath, tarikhNew.ToString(), "1336" }.Select(a => "\"" + a + "\""));
 
                 prs.Start();

@@ -106,6 +106,14 @@ namespace Starter.Tests
                 Assert.Equal(new byte[] { 2, 0x52 }, Call(form, "LoadDataFromUpdateDb"));
                 Assert.Equal(14020215, Call(form, "GetMaxUpdateInFolder"));
 
+                Directory.Move(Tools.CopyPrograms(), Path.Combine(basePath, "2014"));
+                Directory.Move(WriteScripts("1402-02-10_added.txt", "create table Added (ID int)"), Path.Combine(basePath, "14020215", "QueryAdds"));
+                var update = new Thread(() => Call(form, "AutoUpdate"));
+                update.Start();
+                Tools.PressReturnUntil(() => update.Join(1000));
+                Assert.Equal("14020215", server.Run("Store", "select Value from Configuration where Dom_ID = 1336"));
+                Assert.Equal(0, (int)server.Run("Store", "select count(*) from Added"));
+
                 Call(form, "ExecHI", basePath + "\\" + 14020215);
             }
             Assert.StartsWith("HI.StartUp ran: ", WaitForLog(work));

@@ -44,13 +44,7 @@ namespace Starter.Tests
             info.EnvironmentVariables["MONO_IOMAP"] = "all";
             using (var process = Process.Start(info))
             {
-                var presses = 0;
-                for (var i = 0; i < 120 && !process.WaitForExit(1000); i++)
-                {
-                    if (i < 3) continue;
-                    Process.Start(new ProcessStartInfo("xdotool", "key Return") { UseShellExecute = false }).WaitForExit();
-                    presses++;
-                }
+                var presses = PressReturnUntil(() => process.WaitForExit(1000));
                 if (!process.HasExited)
                 {
                     process.Kill();
@@ -58,6 +52,22 @@ namespace Starter.Tests
                 }
                 return presses;
             }
+        }
+
+        /// <summary>
+        /// Presses Return once a second, from the fourth second on, until waitASecond tells that
+        /// the work has ended or two minutes have passed. Returns how many presses it took.
+        /// </summary>
+        public static int PressReturnUntil(Func<bool> waitASecond)
+        {
+            var presses = 0;
+            for (var i = 0; i < 120 && !waitASecond(); i++)
+            {
+                if (i < 3) continue;
+                Process.Start(new ProcessStartInfo("xdotool", "key Return") { UseShellExecute = false }).WaitForExit();
+                presses++;
+            }
+            return presses;
         }
     }
 }
