@@ -311,9 +311,9 @@ Public Class frmMain
                 End Try
 
                 My.Computer.FileSystem.RenameFile(s_file_tmp, xnew)
+                result = True
             End If
 
-            result = True
         Catch ex As Exception
 
         End Try
@@ -356,13 +356,14 @@ Public Class frmMain
 
                 If get_file_size(s_file_tmp) > 0 Then
 
-                    Try
-                        My.Computer.FileSystem.DeleteFile(s_file)
-                    Catch ex As Exception
-
-                    End Try
-
+                    ' the local copy is replaced only by a download that matches its hash
                     If GetHashKey(s_file_tmp) = hash Then
+                        Try
+                            My.Computer.FileSystem.DeleteFile(s_file)
+                        Catch ex As Exception
+
+                        End Try
+
                         My.Computer.FileSystem.RenameFile(s_file_tmp, xnew)
                         result = True
                     End If

@@ -6,6 +6,8 @@ Public Module modConfig
         Else
             s_value = Space(101)
             GetPrivateProfileString(s_section, s_key, s_default, s_value, 100, file)
+            ' the value ends at the Chr(0) that the API writes; the rest is padding
+            s_value = Left(s_value, InStr(s_value, Chr(0)) - 1)
         End If
     End Sub
 
@@ -22,7 +24,7 @@ Public Module modConfig
         If f Then s_value = "Yes"
         If v_default Then s_default = "Yes"
         WriteRead_Value_w_file(fWrite, s_section, s_key, s_value, s_default, file)
-        If s_value.ToUpper().Chars(0) = "Y" Or s_value = "1" Then
+        If s_value.ToUpper().StartsWith("Y", StringComparison.Ordinal) Or s_value = "1" Then
             f = True
         Else
             f = False

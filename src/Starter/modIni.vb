@@ -61,7 +61,8 @@ Public Module modIni
 
         s = value
         WriteRead_Value(fWrite, s_section, s_key, s, CStr(v_default), file)
-        value = Val(s)
+        ' Val reads through a Double, which rounds values past 2^53, so whole numbers are parsed exactly.
+        If Not ULong.TryParse(s.Trim(), value) Then value = Val(s)
     End Sub
 
     Public Sub WriteRead_Value(ByVal fWrite As Boolean, ByVal s_section As String, ByVal s_key As String, ByRef f As Boolean, ByVal v_default As Boolean, ByVal file As String)

@@ -58,8 +58,10 @@ Public Class UpdateStarterTests
 
                 Dim old As New DateTime(2000, 1, 1)
                 File.SetLastWriteTimeUtc(good, old)
+                File.WriteAllText(Path.Combine(dpc, "data", "bad.txt"), "local")
                 Assert.Equal(1, RunApp(home, NewFolder()))
                 Assert.Equal(old, File.GetLastWriteTimeUtc(good))
+                Assert.Equal("local", File.ReadAllText(Path.Combine(dpc, "data", "bad.txt")))
             Finally
                 server.Kill()
             End Try
@@ -106,6 +108,11 @@ Public Class UpdateStarterTests
         WriteIni(ini, "[A]", "Name = value", "yes=yes please", "one=1", "true=True", "number=12abc", "text=abc")
         starter.modIni.WriteRead_Value(False, "a", "NAME", s, "", ini)
         Assert.Equal("value", s)
+        starter.modConfig.WriteRead_Value_w_file(False, "a", "NAME", s, "", ini)
+        Assert.Equal("value", s)
+        Dim one As Boolean
+        starter.modConfig.WriteRead_Value_w_file(False, "a", "one", one, False, ini)
+        Assert.True(one)
 
         For Each pair In {("yes", True), ("one", True), ("true", False), ("missing", True)}
             Dim f As Boolean = Not pair.Item2
