@@ -390,6 +390,7 @@ where
             catch (Exception ex)
             {
                 MessageBox.Show("خطایی در اجرای برنامه پیش آمده است" + Environment.NewLine + ex.Message);
+                return false;
             }
 
             return true;
@@ -488,7 +489,7 @@ where
             prs.WaitForExit();
 
             Show();
-            return true;
+            return prs.ExitCode == 0;
         }
     }
 }

@@ -114,8 +114,7 @@ namespace Starter
                 // The JSON list is configuration and must not be run as a script.
                 if (queries.Contains(DefaultProcFunction))
                     queries.Remove(DefaultProcFunction);
-                // The count excludes the Domains file that is inserted later, so the bar maximum
-                // is raised during the loop.
+                // The count includes the Domains file, which is moved to the front later.
                 this.Invoke(dpg, queries.Count, "count");
                 Thread.Sleep(100);
                 if (File.Exists(DefaultProcFunction))
@@ -138,12 +137,14 @@ namespace Starter
                 }
                 #endregion
                 #region Domains
-                // The Domains script runs first. Its date prefix sorts below any stored date, so
-                // it is logged as old unless no date is stored. If it was already in the folder
-                // list, it appears twice.
+                // The Domains script comes first, once: it is taken out of the folder list before
+                // it is put at the front. Like any script, it runs or is logged as old by its date.
                 DefaultProcFunction = QueryPath + Path.DirectorySeparatorChar + "1500-01-01_Domains.txt";
                 if (File.Exists(DefaultProcFunction))
+                {
+                    queries.Remove(DefaultProcFunction);
                     queries.Insert(0, DefaultProcFunction);
+                }
                 #endregion
                 bool b = true;
                 int i = 0;

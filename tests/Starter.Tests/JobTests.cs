@@ -106,6 +106,12 @@ namespace Starter.Tests
                 Assert.Equal(new byte[] { 2, 0x52 }, Call(form, "LoadDataFromUpdateDb"));
                 Assert.Equal(14020215, Call(form, "GetMaxUpdateInFolder"));
 
+                var updated = true;
+                var missing = new Thread(() => updated = (bool)Call(form, "AutoUpdate"));
+                missing.Start();
+                Tools.PressReturnUntil(() => missing.Join(1000));
+                Assert.False(updated);
+
                 Directory.Move(Tools.CopyPrograms(), Path.Combine(basePath, "2014"));
                 Directory.Move(WriteScripts("1402-02-10_added.txt", "create table Added (ID int)"), Path.Combine(basePath, "14020215", "QueryAdds"));
                 var update = new Thread(() => Call(form, "AutoUpdate"));
@@ -136,7 +142,7 @@ namespace Starter.Tests
                 "create proc dbo.Existing as begin select 2 ID end");
             var folder = WriteScripts(
                 "DefaultProcFunction.json", "[{\"Type\":\"proc\",\"Name\":\"Existing\"},{\"Type\":\"proc\",\"Name\":\"NewProc\"},{\"Type\":\"func\",\"Name\":\"NewFunc\"}]",
-                "1500-01-01_Domains.txt", "delete from Domain; insert into Domain (ID) values (1)",
+                "1500-01-01_Domains.txt", "insert into Domain (ID) values (1)",
                 "1402-01-10_old.txt", "create table Old (ID int)",
                 "1402-03-01_second.txt", "insert into Log (Name) values (N'second')",
                 "1402-02-15_bad.txt", "insert into Missing values (1)",

@@ -26,8 +26,8 @@ namespace Starter.BLL
                 // literal.
                 string q = "SELECT name FROM sys.databases WHERE name = '" + (dbName ?? string.Empty).Replace("'", "''") + "' ";
                 // Any row means the name exists; a failed query returns null from ExecuiteTable,
-                // so Rows throws here.
-                return ExecuiteTable(connectionString, q).Rows.Count > 0 ? true : false;
+                // which counts as not found.
+                return ExecuiteTable(connectionString, q)?.Rows.Count > 0 ? true : false;
             }
         }
         /// <summary>
@@ -123,9 +123,8 @@ namespace Starter.BLL
             {
                 _lastOperationResult = ex.Message + (ex.InnerException != null ? (Environment.NewLine + ex.InnerException.Message) : string.Empty);
             }
-            // Reached both when no service matches and on error, so Running is also the fallback
-            // result.
-            return ServiceControllerStatus.Running;
+            // Reached both when no service matches and on error: the service is not running.
+            return ServiceControllerStatus.Stopped;
         }
         public bool StartSqlServices(string host, string nameInstance)
         {
@@ -135,12 +134,12 @@ namespace Starter.BLL
                 if (sc != null)
                 {
                     sc.Refresh();
-                    // Only a stopped or stopping service is started; WaitForStatus has no timeout
-                    // and blocks until it runs.
+                    // Only a stopped or stopping service is started; a service that is not running
+                    // within 30 seconds throws a TimeoutException, caught below.
                     if (sc.Status.Equals(ServiceControllerStatus.Stopped) | sc.Status.Equals(ServiceControllerStatus.StopPending))
                     {
                         sc.Start();
-                        sc.WaitForStatus(ServiceControllerStatus.Running);
+                        sc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30));
                     }
                     // True also when the service was already running or starting.
                     return true;
@@ -163,7 +162,7 @@ namespace Starter.BLL
             localKey = localKey.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server");
             // Null when SQL Server was never installed on this machine.
             if (localKey == null) return null;
-            return (string[])localKey.GetValue("InstalledInstances");
+            using (localKey) return (string[])localKey.GetValue("InstalledInstances");
         }
         public bool ExsistSqlServer(string nameInstance)
         {
@@ -185,6 +184,7 @@ namespace Starter.BLL
                 localKey = localKey.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server");
                 if (localKey == null) return new List<string>();
                 var instanceNames = (string[])localKey.GetValue("InstalledInstances");
+                localKey.Close();
                 // A missing InstalledInstances value makes this throw, which the catch turns into
                 // an empty list.
                 foreach (var item in instanceNames)
