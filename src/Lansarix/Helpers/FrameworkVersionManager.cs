@@ -5,6 +5,8 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Runtime.InteropServices;
+using System.Security.Cryptography.X509Certificates;
 using System.Threading.Tasks;
 using System.Windows;
 using Microsoft.Win32;
@@ -65,6 +67,8 @@ namespace Lansarix.Helpers
             var languageISO = CultureInfo.InstalledUICulture.TwoLetterISOLanguageName.In("ru", "uk", "be") ? "ru" : CultureInfo.InstalledUICulture.TwoLetterISOLanguageName;
             var lastOsDate = new DateTime(2018, 2, 12);
             var dateString = lastOsDate.ToString("d", new CultureInfo(languageISO));
+            // The texts are in eight languages; any other gets the English one.
+            if (!_xpText.ContainsKey(languageISO)) languageISO = "en";
             if (osVersion.IsWindowsXP())
             {
                 MessageBox.Show(_xpText[languageISO].format(programName, dateString), String.Empty, MessageBoxButton.OK, MessageBoxImage.Warning);
@@ -79,14 +83,24 @@ namespace Lansarix.Helpers
 
                 if (osVersion.IsWindows7())
                 {
-                    if (framework.NotIn(FrameworkVersion.v461, FrameworkVersion.v462, FrameworkVersion.v47))
+                    if (framework.NotIn(FrameworkVersion.v461, FrameworkVersion.v462, FrameworkVersion.v47, FrameworkVersion.v471, FrameworkVersion.v472))
                     {
                         if (MessageBox.Show(_sevenText[languageISO].format(programName, "4.6.1", dateString), String.Empty, MessageBoxButton.OKCancel, MessageBoxImage.Asterisk, MessageBoxResult.Cancel) == MessageBoxResult.Cancel)
                             return;
 
                         var temppath = Path.GetTempPath() + "dotNet461setup.exe";
-                        await DownloadFile(FrameworkInstallerWeb, temppath);
-                        if (File.Exists(temppath))
+                        try
+                        {
+                            await DownloadFile(FrameworkInstallerWeb, temppath);
+                        }
+                        catch (Exception ex)
+                        {
+                            MessageBox.Show(ex.Message, String.Empty, MessageBoxButton.OK, MessageBoxImage.Error);
+                            return;
+                        }
+                        // The installer comes over plain HTTP, so it runs only when Windows
+                        // verifies its Authenticode signature and the signer is Microsoft.
+                        if (File.Exists(temppath) && IsSignedByMicrosoft(temppath))
                         {
                             Process.Start(temppath);
                         }
@@ -104,6 +118,7 @@ namespace Lansarix.Helpers
             var languageISO = CultureInfo.InstalledUICulture.TwoLetterISOLanguageName.In("ru", "uk", "be") ? "ru" : CultureInfo.InstalledUICulture.TwoLetterISOLanguageName;
             var lastOsDate = new DateTime(2018, 2, 12);
             var dateString = lastOsDate.ToString("d", new CultureInfo(languageISO));
+            if (!_xpText.ContainsKey(languageISO)) languageISO = "en";
 
             if (osVersion.IsWindowsXP())
             {
@@ -117,7 +132,7 @@ namespace Lansarix.Helpers
                 return;
             }
 
-            if (Get45PlusFromRegistry().NotIn(FrameworkVersion.v461, FrameworkVersion.v462, FrameworkVersion.v47))
+            if (Get45PlusFromRegistry().NotIn(FrameworkVersion.v461, FrameworkVersion.v462, FrameworkVersion.v47, FrameworkVersion.v471, FrameworkVersion.v472))
             {
                 var src = "NDP461-KB3102436-x86-x64-AllOS-ENU.exe";
                 if (File.Exists(src))
@@ -133,7 +148,7 @@ namespace Lansarix.Helpers
 
         public bool IsOldFramework()
         {
-            return Get45PlusFromRegistry().NotIn(FrameworkVersion.v461, FrameworkVersion.v462, FrameworkVersion.v47);
+            return Get45PlusFromRegistry().NotIn(FrameworkVersion.v461, FrameworkVersion.v462, FrameworkVersion.v47, FrameworkVersion.v471, FrameworkVersion.v472);
         }
 
         public FrameworkVersionManager.FrameworkVersion Get45PlusFromRegistry()
@@ -203,6 +218,46 @@ namespace Lansarix.Helpers
                     return "4.7.2";
                 default:
                     return "Unknown";
+            }
+        }
+
+        [StructLayout(LayoutKind.Sequential, CharSet = CharSet.Unicode)]
+        private class WinTrustFileInfo
+        {
+            public int StructSize = Marshal.SizeOf(typeof(WinTrustFileInfo));
+            public string FilePath;
+            public IntPtr FileHandle, KnownSubject;
+        }
+
+        [StructLayout(LayoutKind.Sequential)]
+        private class WinTrustData
+        {
+            public int StructSize = Marshal.SizeOf(typeof(WinTrustData));
+            public IntPtr PolicyCallbackData, SipClientData;
+            public int UiChoice = 2, RevocationChecks, UnionChoice = 1; // no UI, a file
+            public IntPtr FileInfo;
+            public int StateAction;
+            public IntPtr StateData, UrlReference;
+            public int ProvFlags, UiContext;
+        }
+
+        [DllImport("wintrust.dll")]
+        private static extern int WinVerifyTrust(IntPtr hwnd, [MarshalAs(UnmanagedType.LPStruct)] Guid actionId, WinTrustData data);
+
+        private static bool IsSignedByMicrosoft(string path)
+        {
+            var verifyV2 = new Guid("00AAC56B-CD44-11d0-8CC2-00C04FC295EE");
+            var data = new WinTrustData { FileInfo = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(WinTrustFileInfo))) };
+            try
+            {
+                Marshal.StructureToPtr(new WinTrustFileInfo { FilePath = path }, data.FileInfo, false);
+                return WinVerifyTrust(IntPtr.Zero, verifyV2, data) == 0
+                    && X509Certificate.CreateFromSignedFile(path).Subject.Contains("O=Microsoft Corporation");
+            }
+            finally
+            {
+                Marshal.DestroyStructure(data.FileInfo, typeof(WinTrustFileInfo));
+                Marshal.FreeHGlobal(data.FileInfo);
             }
         }
 

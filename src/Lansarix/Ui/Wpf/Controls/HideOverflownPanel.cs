@@ -120,6 +120,8 @@ namespace Lansarix.Ui.Wpf.Controls
                     if (gapSize > size.Width)
                     {
                         element.Visibility = Visibility.Visible;
+                        // The shown element takes its width out of the gap left for the others.
+                        gapSize -= size.Width;
                         hided = true;
                     }
                 }
