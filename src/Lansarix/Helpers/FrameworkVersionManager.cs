@@ -79,11 +79,9 @@ namespace Lansarix.Helpers
             }
             else
             {
-                var framework = Get45PlusFromRegistry();
-
                 if (osVersion.IsWindows7())
                 {
-                    if (framework.NotIn(FrameworkVersion.v461, FrameworkVersion.v462, FrameworkVersion.v47, FrameworkVersion.v471, FrameworkVersion.v472))
+                    if (IsOldFramework())
                     {
                         if (MessageBox.Show(_sevenText[languageISO].format(programName, "4.6.1", dateString), String.Empty, MessageBoxButton.OKCancel, MessageBoxImage.Asterisk, MessageBoxResult.Cancel) == MessageBoxResult.Cancel)
                             return;
@@ -132,7 +130,7 @@ namespace Lansarix.Helpers
                 return;
             }
 
-            if (Get45PlusFromRegistry().NotIn(FrameworkVersion.v461, FrameworkVersion.v462, FrameworkVersion.v47, FrameworkVersion.v471, FrameworkVersion.v472))
+            if (IsOldFramework())
             {
                 var src = "NDP461-KB3102436-x86-x64-AllOS-ENU.exe";
                 if (File.Exists(src))
