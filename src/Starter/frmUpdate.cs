@@ -182,7 +182,7 @@ namespace Starter
 
 
         #region Events
-        private void frmMain_Load(object sender, EventArgs e)
+        private void frmUpdate_Load(object sender, EventArgs e)
         {
             if (string.IsNullOrEmpty(ConnectionString))
             {
@@ -210,7 +210,7 @@ namespace Starter
             threadUpdate.IsBackground = true;
             threadUpdate.Start();
         }
-        private void frmMain_FormClosing(object sender, FormClosingEventArgs e)
+        private void frmUpdate_FormClosing(object sender, FormClosingEventArgs e)
         {
             try
             {
