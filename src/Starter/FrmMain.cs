@@ -147,9 +147,7 @@ namespace Starter
                         licencePath = string.Empty;
                         licence = string.Empty;
                         MessageBox.Show("فایل لایسنس نامعتبر است | یافت نشد");
-                        string exePath = "";
-                        var tar = GetMaxUpdateInFolder();
-                        exePath = basePath + "\\" + tar;
+                        string exePath = basePath + "\\" + GetMaxUpdateInFolder();
                         if (Directory.Exists(exePath))
                         {
                             ExecHI(exePath);
@@ -173,8 +171,7 @@ namespace Starter
 
             LoadLatestVersionData();
 
-            var tarikh = tarikhNew;
-            if (tarikh <= 0)
+            if (tarikhNew <= 0)
             {
                 LoadDefaultExe();
                 ApplictionExit();
@@ -183,14 +180,14 @@ namespace Starter
             }
             string exePath = "";
             var maxTar = GetMaxUpdateInFolder();
-            if (maxTar > tarikh)
+            if (maxTar > tarikhNew)
             {
                 exePath = basePath + "\\" + maxTar;
 
             }
             else
             {
-                exePath = basePath + "\\" + tarikh;
+                exePath = basePath + "\\" + tarikhNew;
             }
 
             if (Directory.Exists(exePath))
@@ -236,17 +233,17 @@ namespace Starter
             int tar = 0;
             foreach (var directory in directories)
             {
-                string thirdPartName = string.Empty;
+                string folderName = string.Empty;
                 var folders = directory.Split(Path.DirectorySeparatorChar).ToList();
                 if (folders.Any() && folders.Count > 1)
                 {
-                    thirdPartName = folders[folders.Count - 1];
+                    folderName = folders[folders.Count - 1];
                 }
                 else
                 {
-                    thirdPartName = directory;
+                    folderName = directory;
                 }
-                var num = thirdPartName.ToLower().Replace("debug", "").Replace(" ", "").Replace("-","").ToInt();
+                var num = folderName.ToLower().Replace("debug", "").Replace(" ", "").Replace("-","").ToInt();
                 if (num > tar)
                 {
                     tar = num;
@@ -265,17 +262,17 @@ namespace Starter
             string exePathOut = string.Empty;
             foreach (var directory in directories)
             {
-                string thirdPartName = string.Empty;
+                string folderName = string.Empty;
                 var folders = directory.Split(Path.DirectorySeparatorChar).ToList();
                 if (folders.Any() && folders.Count > 1)
                 {
-                    thirdPartName = folders[folders.Count - 1];
+                    folderName = folders[folders.Count - 1];
                 }
                 else
                 {
-                    thirdPartName = directory;
+                    folderName = directory;
                 }
-                var num = thirdPartName.ToLower().Replace("debug", "").Replace(" ", "").Replace("-", "").ToInt();
+                var num = folderName.ToLower().Replace("debug", "").Replace(" ", "").Replace("-", "").ToInt();
                 if (num > tar)
                 {
                     tar = num;
@@ -308,19 +305,19 @@ namespace Starter
 
             bll.ChangeDatabase(versionDb);
 
-            string sqlCnt = "select count(*) from VersionUpdate";
-            int cnt = bll.ExecuteScalarInt(sqlCnt);
+            string sql = "select count(*) from VersionUpdate";
+            int cnt = bll.ExecuteScalarInt(sql);
             if (cnt <= 0)
                 return false;
 
-            sqlCnt = @"
+            sql = @"
 select m.Tarikh, d.ID /*d.Img*/
 from VersionUpdate m
 	inner join VersionUpdateItem d on m.ID = d.VU_ID
 where
 	m.Tarikh = (select MAX(Tarikh) from VersionUpdate)
                 ";
-            var dt = bll.ExecuteDataTable(sqlCnt);
+            var dt = bll.ExecuteDataTable(sql);
 
             if (dt == null || dt.Rows.Count == 0)
             {
@@ -350,16 +347,16 @@ where
 
             bll.ChangeDatabase(versionDb);
 
-            string sqlCnt = "select count(*) from VersionUpdate";
-            int cnt = bll.ExecuteScalarInt(sqlCnt);
+            string sql = "select count(*) from VersionUpdate";
+            int cnt = bll.ExecuteScalarInt(sql);
             if (cnt <= 0)
             {
                 MessageBox.Show("در بانک اطلاعاتی ورژن، اطلاعاتی وجود ندارد.");
                 return null;
             }
 
-            sqlCnt = "select Img from VersionUpdateItem where id = " + idNew;
-            var dt = bll.ExecuteDataTable(sqlCnt);
+            sql = "select Img from VersionUpdateItem where id = " + idNew;
+            var dt = bll.ExecuteDataTable(sql);
 
             if (dt == null || dt.Rows.Count == 0)
             {
@@ -382,7 +379,7 @@ where
             {
                 var prs = new Process();
                 prs.StartInfo.FileName = Path.Combine(basePath, version == 10 ? "2008" : "2014", version == 10 ? "Is2008.exe" : "Is2014.exe");
-                prs.StartInfo.Arguments = string.Join(" ", new[] { app.Cnn, updatePath, tarikhNew.ToString(), "1336" }.Select(a => "\"" + a + "\""));
+                prs.StartInfo.Arguments = string.Join(" ", new[] { app.Cnn, updatePath, tarikhNew.ToString(), ((int)VersionUpdate.Net6).ToString() }.Select(a => "\"" + a + "\""));
 
                 prs.Start();
                 prs.WaitForExit();
@@ -398,7 +395,7 @@ where
 
         private int ReadLastestDate()
         {
-            var tarVal = bll.ExecuteScalarString("select Value from Configuration where Dom_ID = " + 1336);
+            var tarVal = bll.ExecuteScalarString("select Value from Configuration where Dom_ID = " + (int)VersionUpdate.Net6);
             int tar = 0;
             if (!string.IsNullOrEmpty(tarVal))
             {
