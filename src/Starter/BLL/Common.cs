@@ -20,14 +20,12 @@ namespace Starter.BLL
             {
                 connection.Open();
                 connection.ChangeDatabase("master");
-                SqlCommand cmd = new SqlCommand();
-                cmd.Connection = connection;
                 // Single quotes are doubled so a name such as O'Brien stays inside the string
                 // literal.
                 string q = "SELECT name FROM sys.databases WHERE name = '" + (dbName ?? string.Empty).Replace("'", "''") + "' ";
                 // Any row means the name exists; a failed query returns null from ExecuiteTable,
                 // which counts as not found.
-                return ExecuiteTable(connectionString, q)?.Rows.Count > 0 ? true : false;
+                return ExecuiteTable(connectionString, q)?.Rows.Count > 0;
             }
         }
         /// <summary>
@@ -158,8 +156,7 @@ namespace Starter.BLL
         }
         public string[] GetAllNameInstance()
         {
-            RegistryKey localKey = Registry.LocalMachine;
-            localKey = localKey.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server");
+            RegistryKey localKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server");
             // Null when SQL Server was never installed on this machine.
             if (localKey == null) return null;
             using (localKey) return (string[])localKey.GetValue("InstalledInstances");
@@ -179,17 +176,16 @@ namespace Starter.BLL
         {
             try
             {
-                var unsName = new List<string>();
-                RegistryKey localKey = Registry.LocalMachine;
-                localKey = localKey.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server");
+                var instances = new List<string>();
+                RegistryKey localKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server");
                 if (localKey == null) return new List<string>();
                 var instanceNames = (string[])localKey.GetValue("InstalledInstances");
                 localKey.Close();
                 // A missing InstalledInstances value makes this throw, which the catch turns into
                 // an empty list.
                 foreach (var item in instanceNames)
-                    unsName.Add(item);
-                return unsName;
+                    instances.Add(item);
+                return instances;
             }
             catch (Exception ex)
             {
