@@ -50,24 +50,24 @@ namespace Lansarix.Algorithms
                         return value1.Item2.CompareTo(value2.Item2);
                     });
 
-            var i1 = 0;
-            // Removal walks positions in ascending order, and i1 counts earlier removals. Example:
-            // stale items at 2 and 5 are removed at 2, then at 5 - 1 = 4.
+            var offset = 0;
+            // Removal walks positions in ascending order, and offset counts earlier removals.
+            // Example: stale items at 2 and 5 are removed at 2, then at 5 - 1 = 4.
             indexer = indexer.OrderBy(kvp => kvp.Value).ToDictionary(kvp => kvp.Key, kvp => kvp.Value);
             foreach (var item in indexer)
             {
-                var i = item.Value + i1;
+                var i = item.Value + offset;
                 if (viewModelRemover == null)
                 {
                     viewModelCollection.RemoveAt(i);
-                    i1--;
+                    offset--;
                 }
                 else
                 {
                     // If the remover returns false, the item stays and the offset is unchanged.
                     if (!viewModelRemover.Invoke(viewModelCollection[i])) continue;
                     viewModelCollection.RemoveAt(i);
-                    i1--;
+                    offset--;
                 }
             }
 

@@ -93,23 +93,23 @@ namespace Lansarix.Ui.Wpf.Controls
 
         private bool HideElements(int level)
         {
-            var hided = false;
+            var hidden = false;
 
             foreach (UIElement element in InternalChildren)
             {
                 if ((int)element.GetValue(HideOrderProperty) == level)
                 {
                     element.Visibility = Visibility.Collapsed;
-                    hided = true;
+                    hidden = true;
                 }
             }
 
-            return hided;
+            return hidden;
         }
 
         private bool ShowElements(int level, double gapSize, Size availableSize)
         {
-            var hided = false;
+            var shown = false;
 
             foreach (UIElement element in InternalChildren)
             {
@@ -122,12 +122,12 @@ namespace Lansarix.Ui.Wpf.Controls
                         element.Visibility = Visibility.Visible;
                         // The shown element takes its width out of the gap left for the others.
                         gapSize -= size.Width;
-                        hided = true;
+                        shown = true;
                     }
                 }
             }
 
-            return hided;
+            return shown;
         }
 
         private Size MeasureCollapsedElement(UIElement element, Size availableSize)
