@@ -11,11 +11,11 @@ using Xunit;
 
 namespace Starter.Tests
 {
-    public class JobTests : IClassFixture<SqlServer>
+    public class LauncherAndUpdateToolTests : IClassFixture<SqlServer>
     {
         private readonly SqlServer server;
 
-        public JobTests(SqlServer server)
+        public LauncherAndUpdateToolTests(SqlServer server)
         {
             this.server = server;
         }
