@@ -83,12 +83,10 @@ Public Class frmMain
         Display_Status(s_log_check & s_list_default & ", Done")
         Dim s_s As String = My.Computer.FileSystem.SpecialDirectories.MyDocuments + "/" + s_download_folder + "/" + s_list_default
         s_list_file_w_fullpath = s_s
-        Dim s_t As String = ""
-        WriteRead_Value(False, "info", "list", s_t, s_list_name, s_s)
-        Display_Status(s_log_check & s_t)
-        DownloadFileA(s_uri + "/" + s_t, s_t, My.Computer.FileSystem.SpecialDirectories.MyDocuments + "/" + s_download_folder + "/", s_t)
-        Display_Status(s_log_check & s_t & ", Done")
-        s_list_file = s_t
+        WriteRead_Value(False, "info", "list", s_list_file, s_list_name, s_s)
+        Display_Status(s_log_check & s_list_file)
+        DownloadFileA(s_uri + "/" + s_list_file, s_list_file, My.Computer.FileSystem.SpecialDirectories.MyDocuments + "/" + s_download_folder + "/", s_list_file)
+        Display_Status(s_log_check & s_list_file & ", Done")
 
         prg_total.Value = 2 + i_step
         prg_total.Refresh()
