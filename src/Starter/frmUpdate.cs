@@ -110,16 +110,16 @@ namespace Starter
             if (queries != null && queries.Any())
             {
                 #region default proc , func
-                string DefaultProcFunction = QueryPath + Path.DirectorySeparatorChar + "DefaultProcFunction.json";
+                string defaultProcFunctionPath = QueryPath + Path.DirectorySeparatorChar + "DefaultProcFunction.json";
                 // The JSON list is configuration and must not be run as a script.
-                if (queries.Contains(DefaultProcFunction))
-                    queries.Remove(DefaultProcFunction);
+                if (queries.Contains(defaultProcFunctionPath))
+                    queries.Remove(defaultProcFunctionPath);
                 // The count includes the Domains file, which is moved to the front later.
                 this.Invoke(dpg, queries.Count, "count");
                 Thread.Sleep(100);
-                if (File.Exists(DefaultProcFunction))
+                if (File.Exists(defaultProcFunctionPath))
                 {
-                    var listProcFunc = File.ReadAllText(DefaultProcFunction).Deserialize<DefaultProcFunctionView>();
+                    var listProcFunc = File.ReadAllText(defaultProcFunctionPath).Deserialize<DefaultProcFunctionView>();
                     if (listProcFunc == null) listProcFunc = new List<DefaultProcFunctionView>();
                     foreach (var item in listProcFunc)
                     {
@@ -139,11 +139,11 @@ namespace Starter
                 #region Domains
                 // The Domains script comes first, once: it is taken out of the folder list before
                 // it is put at the front. Like any script, it runs or is logged as old by its date.
-                DefaultProcFunction = QueryPath + Path.DirectorySeparatorChar + "1500-01-01_Domains.txt";
-                if (File.Exists(DefaultProcFunction))
+                string domainsPath = QueryPath + Path.DirectorySeparatorChar + "1500-01-01_Domains.txt";
+                if (File.Exists(domainsPath))
                 {
-                    queries.Remove(DefaultProcFunction);
-                    queries.Insert(0, DefaultProcFunction);
+                    queries.Remove(domainsPath);
+                    queries.Insert(0, domainsPath);
                 }
                 #endregion
                 bool b = true;
@@ -242,9 +242,9 @@ namespace Starter
                 };
                 // One log file per failed script, named after the script, next to the executable;
                 // repeat failures are appended.
-                string tmp = System.Windows.Forms.Application.StartupPath + "\\log_" + fileName;
+                string logPath = System.Windows.Forms.Application.StartupPath + "\\log_" + fileName;
                 // The write is marshalled to the UI thread so that log writes never overlap.
-                this.Invoke(dele, tmp, error);
+                this.Invoke(dele, logPath, error);
             }
             catch (Exception) { }
         }
